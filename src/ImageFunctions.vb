@@ -71,7 +71,7 @@ Module ImageFunctions
    Function RemoveExtension(ByVal str As String) As String
       On Error Resume Next
       ' Keeps the directory and drops only the last extension. Example: "a.b.jpg" gives "a.b".
-      Return Path.GetDirectoryName(str) & "\" & Path.GetFileNameWithoutExtension(str)
+      Return Path.GetDirectoryName(str) & Path.DirectorySeparatorChar & Path.GetFileNameWithoutExtension(str)
    End Function
 
    Friend Function BmpToBytes(ByVal bmp As Bitmap) As Byte()

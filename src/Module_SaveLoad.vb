@@ -131,7 +131,7 @@ Module Module_SaveLoad
       ' 
       '    Form position
       '
-      Dim fileName As String = Application.StartupPath & "\" & AssemblyName() & "_INI.txt"
+      Dim fileName As String = Application.StartupPath & IO.Path.DirectorySeparatorChar & AssemblyName() & "_INI.txt"
       Dim writer As System.IO.StreamWriter = Nothing
       ' A failed write silently drops the remaining lines.
       Try
@@ -168,7 +168,7 @@ Module Module_SaveLoad
    Friend Sub Load_INI()
       ' A bad or unreadable line only skips that setting; loading carries on.
       On Error Resume Next
-      Dim FileName As String = Application.StartupPath & "\" & AssemblyName() & "_INI.txt"
+      Dim FileName As String = Application.StartupPath & IO.Path.DirectorySeparatorChar & AssemblyName() & "_INI.txt"
 
       If My.Computer.FileSystem.FileExists(FileName) Then
          Dim rCrd As System.IO.StreamReader = System.IO.File.OpenText(FileName)
@@ -210,13 +210,13 @@ Module Module_SaveLoad
 
    Friend Sub CreateColorArrays()
       Dim FullFileName As String
-      FullFileName = Application.StartupPath & "\FalseColors_Scales\" & FalseColorsFileName
+      FullFileName = Application.StartupPath & IO.Path.DirectorySeparatorChar & "FalseColors_Scales" & IO.Path.DirectorySeparatorChar & FalseColorsFileName
 
       ' Falls back to the default scale. If that file is missing too, the arrays keep their
       ' previous values, which are all zero at start.
       If Not My.Computer.FileSystem.FileExists(FullFileName) Then
          FalseColorsFileName = "Scale_Traditional.png"
-         FullFileName = Application.StartupPath & "\FalseColors_Scales\" & FalseColorsFileName
+         FullFileName = Application.StartupPath & IO.Path.DirectorySeparatorChar & "FalseColors_Scales" & IO.Path.DirectorySeparatorChar & FalseColorsFileName
       End If
 
 

@@ -163,7 +163,7 @@ Module ImageFunctions
       ' iNdvi = ((iR - iB) / (iR + iB) + iNdviAdd) * iNdviMult  ' amplify NDVI
       '
       Dim iNdviMult As Single = 1 / (mNdviMax - mNdviMin)
-      If Single.IsNaN(iNdviMult) Then iNdviMult = 999.0!
+      If Single.IsNaN(iNdviMult) Or Single.IsInfinity(iNdviMult) Then iNdviMult = 999.0!
       Dim iNdviAdd As Single = -mNdviMin
 
 
@@ -218,7 +218,7 @@ Module ImageFunctions
       ' iNdvi = ((iR - iB) / (iR + iB) + iNdviAdd) * iNdviMult  ' amplify NDVI
       '
       Dim iNdviMult As Single = 1 / (mNdviMax - mNdviMin)
-      If Single.IsNaN(iNdviMult) Then iNdviMult = 999.0!
+      If Single.IsNaN(iNdviMult) Or Single.IsInfinity(iNdviMult) Then iNdviMult = 999.0!
       Dim iNdviAdd As Single = -mNdviMin
 
 

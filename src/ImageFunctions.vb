@@ -145,7 +145,13 @@ Module ImageFunctions
 
    Friend Function GetNdviImage(ByVal BmpIn As Bitmap) As System.Drawing.Image
       If BmpIn.PixelFormat = PixelFormat.Format24bppRgb Then Return GetNdviImage_24bit(BmpIn)
-      ' Every format other than 24bpp goes through the 32-bit path, which steps 4 bytes per pixel.
+      ' Every format other than 24bpp goes through the 32-bit path, which steps 4 bytes per pixel;
+      ' one of another size, such as 8-bit indexed, goes as a 32bppArgb copy.
+      If Image.GetPixelFormatSize(BmpIn.PixelFormat) <> 32 Then
+         Using Bmp32 As New Bitmap(BmpIn)
+            Return GetNdviImage_32bit(Bmp32)
+         End Using
+      End If
       Return GetNdviImage_32bit(BmpIn)
    End Function
 
@@ -263,6 +269,11 @@ Module ImageFunctions
    Friend Sub HistogramFromImage(ByVal BmpIn As Bitmap)
       If BmpIn.PixelFormat = PixelFormat.Format24bppRgb Then
          HistogramFromImage_24bit(BmpIn)
+      ElseIf Image.GetPixelFormatSize(BmpIn.PixelFormat) <> 32 Then
+         ' Like GetNdviImage: a format of another size goes as a 32bppArgb copy.
+         Using Bmp32 As New Bitmap(BmpIn)
+            HistogramFromImage_32bit(Bmp32)
+         End Using
       Else
          HistogramFromImage_32bit(BmpIn)
       End If

@@ -115,6 +115,18 @@ Public Class Form1Tests
       Assert.Equal(ScaleColour(180, 100), NdviPixel(3, 1))
       ' A pixel with no blue has no NDVI: the 32-bit path makes it transparent.
       Assert.Equal(0, NdviPixel(3, 0).A)
+
+      ' A palette png loads as 8-bit indexed.
+      Dim IndexedFile As String = IO.Path.Combine(Folder, "c.png")
+      Using bmp As New Bitmap(4, 4, PixelFormat.Format8bppIndexed)
+         Dim pal As ColorPalette = bmp.Palette
+         pal.Entries(0) = Color.FromArgb(180, 100, 100)
+         bmp.Palette = pal
+         bmp.Save(IndexedFile, ImageFormat.Png)
+      End Using
+      Form1.ListFiles()
+      Form1.ListBox1.SelectedItem = IndexedFile
+      Assert.Equal(ScaleColour(180, 100), NdviPixel(0, 0))
    End Sub
 
    <Fact>

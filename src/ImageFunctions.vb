@@ -398,6 +398,7 @@ Module ImageFunctions
       g.DrawLine(Pens.Black, x1, 20, x1, bmp.Height - 10)
       x1 = (mNdviMin + 1.0!) * (bmp.Width - 1.0!) * 0.5!
       g.DrawLine(Pens.Black, x1, 20, x1, bmp.Height - 10)
+      g.Dispose()
 
       Return bmp
    End Function

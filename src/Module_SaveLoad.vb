@@ -233,6 +233,7 @@ Module Module_SaveLoad
             bmp = New Bitmap(256, 32, PixelFormat.Format24bppRgb)
             Dim g As Graphics = Graphics.FromImage(bmp)
             g.DrawImage(img, 0, 0, 256, 32)
+            g.Dispose()
 
          End If
          Dim c As Color
@@ -243,6 +244,7 @@ Module Module_SaveLoad
             ArrayGreen(i) = c.G
             ArrayBlue(i) = c.B
          Next
+         If bmp IsNot img Then bmp.Dispose()
       End If
    End Sub
 

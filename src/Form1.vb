@@ -9,8 +9,8 @@ Public Class Form1
       EventsAreEnabled = False
       Load_INI()
       cmb_FilterType.SelectedIndex = CInt(FilterType)
-      SetNvdiMin(tbar_Min.Value)
-      SetNvdiMax(tbar_Max.Value)
+      SetNdviMin(tbar_Min.Value)
+      SetNdviMax(tbar_Max.Value)
       CreateColorArrays()
       For Each f As String In IO.Directory.GetFiles(Application.StartupPath & IO.Path.DirectorySeparatorChar & "FalseColors_Scales")
          cmb_FalseColors.Items.Add(IO.Path.GetFileName(f))
@@ -72,13 +72,13 @@ Public Class Form1
 
    Private Sub tbar_Min_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles tbar_Min.ValueChanged
       If Not EventsAreEnabled Then Exit Sub
-      SetNvdiMin(tbar_Min.Value)
+      SetNdviMin(tbar_Min.Value)
       DrawNdvi()
    End Sub
 
    Private Sub tbar_Max_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles tbar_Max.ValueChanged
       If Not EventsAreEnabled Then Exit Sub
-      SetNvdiMax(tbar_Max.Value)
+      SetNdviMax(tbar_Max.Value)
       DrawNdvi()
    End Sub
 

@@ -113,11 +113,11 @@ Module ImageFunctions
 
    Private mNdviMax As Single
    Private mNdviMin As Single
-   Friend Sub SetNvdiMax(ByVal n As Integer)
+   Friend Sub SetNdviMax(ByVal n As Integer)
       ' The sliders work in percent. Example: 60 gives 0.6.
       mNdviMax = n / 100.0!
    End Sub
-   Friend Sub SetNvdiMin(ByVal n As Integer)
+   Friend Sub SetNdviMin(ByVal n As Integer)
       mNdviMin = n / 100.0!
    End Sub
 

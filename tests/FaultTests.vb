@@ -15,8 +15,8 @@ Public Class FaultTests
    Public Sub EqualLimits_GiveAnImage(ByVal format As PixelFormat)
       Using bmp As New Bitmap(4, 4, format)
          Graphics.FromImage(bmp).Clear(Color.FromArgb(100, 100, 100))
-         SetNvdiMax(0)
-         SetNvdiMin(0)
+         SetNdviMax(0)
+         SetNdviMin(0)
          Assert.NotNull(GetNdviImage(bmp))
       End Using
    End Sub

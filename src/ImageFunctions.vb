@@ -157,8 +157,8 @@ Module ImageFunctions
 
    Friend Function GetNdviImage_24bit(ByVal BmpIn As Bitmap) As System.Drawing.Image
       If BmpIn Is Nothing Then Return Nothing
-      Dim r As Integer = BmpIn.Width
-      Dim B As Integer = BmpIn.Height
+      Dim w As Integer = BmpIn.Width
+      Dim h As Integer = BmpIn.Height
       Dim s As Integer = GetStride(BmpIn)
       Dim pArray() As Byte = BmpToBytes(BmpIn)
 
@@ -177,9 +177,9 @@ Module ImageFunctions
       Dim iOffset As Integer
       Dim i As Byte
       Dim x, y As Integer
-      For y = 0 To B - 1                           ' for each line of pixels
+      For y = 0 To h - 1                           ' for each line of pixels
          iOffset = y * s                           '    calculate the offset
-         For x = 0 To r - 1                        '    for each pixel
+         For x = 0 To w - 1                        '    for each pixel
             Select Case FilterType
                ' GDI+ keeps pixels in memory as B,G,R(,A), so +2 is red and +0 is blue.
                Case FilterTypes.RedBlue : iR = pArray(iOffset + 2) / 256.0! : iB = pArray(iOffset + 0) / 256.0!
@@ -206,14 +206,14 @@ Module ImageFunctions
          Next
       Next
 
-      Return BytesToBmp(pArray, New Size(r, B))
+      Return BytesToBmp(pArray, New Size(w, h))
    End Function
 
 
    Friend Function GetNdviImage_32bit(ByVal BmpIn As Bitmap) As System.Drawing.Image
       If BmpIn Is Nothing Then Return Nothing
-      Dim r As Integer = BmpIn.Width
-      Dim B As Integer = BmpIn.Height
+      Dim w As Integer = BmpIn.Width
+      Dim h As Integer = BmpIn.Height
       Dim s As Integer = GetStride(BmpIn)
       Dim pArray() As Byte = BmpToBytes(BmpIn)
 
@@ -232,9 +232,9 @@ Module ImageFunctions
       Dim iOffset As Integer
       Dim i As Byte
       Dim x, y As Integer
-      For y = 0 To B - 1                           ' for each line of pixels
+      For y = 0 To h - 1                           ' for each line of pixels
          iOffset = y * s                           '    calculate the offset
-         For x = 0 To r - 1                        '    for each pixel
+         For x = 0 To w - 1                        '    for each pixel
             Select Case FilterType
                Case FilterTypes.RedBlue : iR = pArray(iOffset + 2) / 256.0! : iB = pArray(iOffset + 0) / 256.0!
                Case FilterTypes.RedGreen : iR = pArray(iOffset + 2) / 256.0! : iB = pArray(iOffset + 1) / 256.0!
@@ -262,7 +262,7 @@ Module ImageFunctions
          Next
       Next
 
-      Return BytesToBmp(pArray, New Size(r, B))
+      Return BytesToBmp(pArray, New Size(w, h))
    End Function
 
 
@@ -288,8 +288,8 @@ Module ImageFunctions
 
       ReDim ArrayHistogram(HistogramSize - 1)
 
-      Dim r As Integer = BmpIn.Width
-      Dim B As Integer = BmpIn.Height
+      Dim w As Integer = BmpIn.Width
+      Dim h As Integer = BmpIn.Height
       Dim s As Integer = GetStride(BmpIn)
       Dim pArray() As Byte = BmpToBytes(BmpIn)
 
@@ -299,9 +299,9 @@ Module ImageFunctions
       Dim i As Integer
       Dim iHalfHist As Single = (HistogramSize - 1) / 2.0!
 
-      For y As Integer = 0 To B - 1                           ' for each line of pixels
+      For y As Integer = 0 To h - 1                           ' for each line of pixels
          iOffset = y * s                           '    calculate the offset
-         For x As Integer = 0 To r - 1                        '    for each pixel
+         For x As Integer = 0 To w - 1                        '    for each pixel
             Select Case FilterType
                Case FilterTypes.RedBlue : iR = pArray(iOffset + 2) / 256.0! : iB = pArray(iOffset + 0) / 256.0!
                Case FilterTypes.RedGreen : iR = pArray(iOffset + 2) / 256.0! : iB = pArray(iOffset + 1) / 256.0!
@@ -334,8 +334,8 @@ Module ImageFunctions
 
       ReDim ArrayHistogram(HistogramSize - 1)
 
-      Dim r As Integer = BmpIn.Width
-      Dim B As Integer = BmpIn.Height
+      Dim w As Integer = BmpIn.Width
+      Dim h As Integer = BmpIn.Height
       Dim s As Integer = GetStride(BmpIn)
       Dim pArray() As Byte = BmpToBytes(BmpIn)
 
@@ -345,9 +345,9 @@ Module ImageFunctions
       Dim i As Integer
       Dim iHalfHist As Single = (HistogramSize - 1) / 2.0!
 
-      For y As Integer = 0 To B - 1                           ' for each line of pixels
+      For y As Integer = 0 To h - 1                           ' for each line of pixels
          iOffset = y * s                           '    calculate the offset
-         For x As Integer = 0 To r - 1                        '    for each pixel
+         For x As Integer = 0 To w - 1                        '    for each pixel
             Select Case FilterType
                Case FilterTypes.RedBlue : iR = pArray(iOffset + 2) / 256.0! : iB = pArray(iOffset + 0) / 256.0!
                Case FilterTypes.RedGreen : iR = pArray(iOffset + 2) / 256.0! : iB = pArray(iOffset + 1) / 256.0!

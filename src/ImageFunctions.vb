@@ -281,7 +281,7 @@ Module ImageFunctions
 
    Private ArrayHistogram() As Integer
    Private HistogramSize As Integer = 640
-   Private NdviMax As Integer
+   Private HistogramMax As Integer
 
    Friend Sub HistogramFromImage_24bit(ByVal BmpIn As Bitmap)
       If BmpIn Is Nothing Then Return
@@ -323,9 +323,9 @@ Module ImageFunctions
 
       ' Starting at 1 keeps the division in GetHistogramImage from being by zero on an empty
       ' histogram.
-      NdviMax = 1
+      HistogramMax = 1
       For i = 0 To HistogramSize - 1
-         If ArrayHistogram(i) > NdviMax Then NdviMax = ArrayHistogram(i)
+         If ArrayHistogram(i) > HistogramMax Then HistogramMax = ArrayHistogram(i)
       Next
    End Sub
 
@@ -366,9 +366,9 @@ Module ImageFunctions
          Next
       Next
 
-      NdviMax = 1
+      HistogramMax = 1
       For i = 0 To HistogramSize - 1
-         If ArrayHistogram(i) > NdviMax Then NdviMax = ArrayHistogram(i)
+         If ArrayHistogram(i) > HistogramMax Then HistogramMax = ArrayHistogram(i)
       Next
    End Sub
 
@@ -385,7 +385,7 @@ Module ImageFunctions
       y1 = bmp.Height - 20.0!
       For i As Integer = 0 To HistogramSize - 1
          x2 = i
-         y2 = bmp.Height - 20.0! - ArrayHistogram(i) * 450.0! / NdviMax
+         y2 = bmp.Height - 20.0! - ArrayHistogram(i) * 450.0! / HistogramMax
          g.DrawLine(Pens.Black, x1, y1, x2, y2)
          x1 = x2
          y1 = y2
@@ -407,7 +407,7 @@ Module ImageFunctions
       Dim maxL, maxR As Integer
       ' Bins at or below 5% of the tallest bin count as noise. The first bin above this from the
       ' left sets Min, and the first from the right sets Max.
-      Dim iMin As Single = NdviMax * 0.05!
+      Dim iMin As Single = HistogramMax * 0.05!
       For i As Integer = 0 To HistogramSize - 1
          If ArrayHistogram(i) > iMin Then
             maxR = i

@@ -377,7 +377,7 @@ Module ImageFunctions
    ''' high, and the baseline sits 20 px above the bottom.
    ''' </summary>
    Friend Function GetHistogramImage() As System.Drawing.Image
-      Dim bmp As New Bitmap(640, 480, PixelFormat.Format24bppRgb)
+      Dim bmp As New Bitmap(HistogramSize, 480, PixelFormat.Format24bppRgb)
       Dim g As Graphics = Graphics.FromImage(bmp)
       g.Clear(Color.BlanchedAlmond)
 

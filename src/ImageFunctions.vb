@@ -404,27 +404,27 @@ Module ImageFunctions
    End Function
 
    Friend Sub FindHistogramMinMax()
-      Dim maxL, maxR As Integer
+      Dim binMin, binMax As Integer
       ' Bins at or below 5% of the tallest bin count as noise. The first bin above this from the
       ' left sets Min, and the first from the right sets Max.
       Dim iMin As Single = HistogramMax * 0.05!
       For i As Integer = 0 To HistogramSize - 1
          If ArrayHistogram(i) > iMin Then
-            maxR = i
+            binMin = i
             Exit For
          End If
       Next
       For i As Integer = HistogramSize - 1 To 0 Step -1
          If ArrayHistogram(i) > iMin Then
-            maxL = i
+            binMax = i
             Exit For
          End If
       Next
       ' Turns a bin back into a slider percent, the inverse of the histogram mapping. Example: bin
       ' 479 gives 479*2/640-1 = 0.497, so the slider gets 50. If no bin passes the threshold, both
       ' limits stay at bin 0, which is -100.
-      Form1.tbar_Min.Value = CInt(100.0! * (maxR * 2.0! / HistogramSize - 1.0!))
-      Form1.tbar_Max.Value = CInt(100.0! * (maxL * 2.0! / HistogramSize - 1.0!))
+      Form1.tbar_Min.Value = CInt(100.0! * (binMin * 2.0! / HistogramSize - 1.0!))
+      Form1.tbar_Max.Value = CInt(100.0! * (binMax * 2.0! / HistogramSize - 1.0!))
    End Sub
 
 End Module

@@ -8,7 +8,7 @@ Public Class Form1
       Me.Text = AppTitleAndVersion()
       EventsAreEnabled = False
       Load_INI()
-      cmb_FilterType.SelectedIndex = CInt(FilterType)
+      cmb_FilterType.SelectedIndex = FilterType
       SetNdviMin(tbar_Min.Value)
       SetNdviMax(tbar_Max.Value)
       CreateColorArrays()

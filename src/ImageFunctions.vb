@@ -130,8 +130,7 @@ Module ImageFunctions
       End Select
       ' Channels are scaled by 256 so the ratio stays in -1..1. When both channels are 0 the
       ' Single division gives NaN; it does not throw.
-      Dim iNdvi As Single = (iR - iB) / (iR + iB)
-      Return iNdvi
+      Return (iR - iB) / (iR + iB)
    End Function
 
 

@@ -47,17 +47,17 @@ Module Module_SaveLoad
    ' -------------------------------------------------------------------------------
    Private Sub EnsureFormVisible(ByVal frm As Form)
       With frm
-         .Width = CInt(Math.Min(.Width, SB.Width))
-         .Height = CInt(Math.Min(.Height, SB.Height))
-         .Width = CInt(Math.Max(.Width, 32))
-         .Height = CInt(Math.Max(.Height, 24))
-         .Left = CInt(Math.Min(.Left, SB.Right - 50))
-         .Top = CInt(Math.Min(.Top, SB.Bottom - 100))
+         .Width = Math.Min(.Width, SB.Width)
+         .Height = Math.Min(.Height, SB.Height)
+         .Width = Math.Max(.Width, 32)
+         .Height = Math.Max(.Height, 24)
+         .Left = Math.Min(.Left, SB.Right - 50)
+         .Top = Math.Min(.Top, SB.Bottom - 100)
          ' Size is clamped before position, so these limits use the final width. At least 150 px
          ' stay visible on the left side of the combined area and 50 px on the right side. The top
          ' may go at most 10 px above it.
-         .Left = CInt(Math.Max(.Left, SB.Left + 150 - .Width))
-         .Top = CInt(Math.Max(.Top, SB.Top - 10))
+         .Left = Math.Max(.Left, SB.Left + 150 - .Width)
+         .Top = Math.Max(.Top, SB.Top - 10)
       End With
    End Sub
    Friend Function GetFormRectangle(ByVal frm As Form) As Rectangle
